@@ -40,6 +40,7 @@ Module Module1
         ' Only the first row of acceso supplies the service address.
         dr.Read()
         ws = CStr(dr.GetValue(dr.GetOrdinal("url_ws")))
+        dr.Close()
         cn.Close()
 
 

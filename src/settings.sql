@@ -1,0 +1,1 @@
+CREATE TABLE acceso (url_ws TEXT, key TEXT);

@@ -37,9 +37,10 @@ Module Module1
         Dim cmd As New SQLiteCommand("select * from acceso", cn)
         cn.Open()
         Dim dr = cmd.ExecuteReader
-        ' Only the first row of acceso supplies the service address.
-        dr.Read()
-        ws = CStr(dr.GetValue(dr.GetOrdinal("url_ws")))
+        ' Only the first row of acceso supplies the service address; with no row there is none.
+        If dr.Read() Then
+            ws = CStr(dr.GetValue(dr.GetOrdinal("url_ws")))
+        End If
         dr.Close()
         cn.Close()
 
@@ -62,12 +63,13 @@ Module Module1
 
 
     ''' <summary>
-    ''' Any exception while requesting the address counts as offline.
+    ''' Any exception while requesting the address, a missing or malformed one included, counts as offline.
     ''' </summary>
     Function isOnline() As Boolean
-        Dim uri As New Uri(ws)
-        Dim webRequest As WebRequest = WebRequest.Create(uri)
+        Dim webRequest As WebRequest
         Try
+            Dim uri As New Uri(ws)
+            webRequest = WebRequest.Create(uri)
             Dim webResponse As WebResponse = webRequest.GetResponse()
             webResponse.Close()
             webRequest = Nothing
@@ -85,9 +87,14 @@ Module Module1
 
 
         ' Moving the current file aside empties its path so the download below runs, and leaves a
-        ' backup to restore if it fails.
+        ' backup to restore if it fails. A backup left by an interrupted run stays the backup, and
+        ' the file beside it, which may be partial, is dropped.
         If File.Exists(file1) Then
-            File.Move(file1, file2)
+            If File.Exists(file2) Then
+                File.Delete(file1)
+            Else
+                File.Move(file1, file2)
+            End If
         End If
 
         System.Threading.Thread.Sleep(1000)

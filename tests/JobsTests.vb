@@ -36,14 +36,17 @@ Public Class JobsTests
         values.Save(Path.Combine(keys, "values.xml"))
     End Sub
 
-    ' Fills acceso with two rows, the first naming the service, and starts the program.
+    ' Fills acceso with two rows, the first naming the service, or leaves it empty when there is no
+    ' url, and starts the program.
     Function Start(url As String) As Process
         Using cn As New SQLiteConnection("Data Source=" & db)
             cn.Open()
             Call New SQLiteCommand(File.ReadAllText(Path.Combine(app, "settings.sql")), cn).ExecuteNonQuery()
-            Dim cmd As New SQLiteCommand("insert into acceso (url_ws, key) values (@url, 'old'), ('second', 'old')", cn)
-            cmd.Parameters.AddWithValue("@url", url)
-            cmd.ExecuteNonQuery()
+            If url IsNot Nothing Then
+                Dim cmd As New SQLiteCommand("insert into acceso (url_ws, key) values (@url, 'old'), ('second', 'old')", cn)
+                cmd.Parameters.AddWithValue("@url", url)
+                cmd.ExecuteNonQuery()
+            End If
         End Using
         Dim info As New ProcessStartInfo("mono", "prendariousuarios.exe") With {.UseShellExecute = False, .WorkingDirectory = app}
         info.EnvironmentVariables("HOME") = dir
@@ -88,7 +91,7 @@ Public Class JobsTests
         Assert.Equal(0, p.ExitCode)
         Assert.Equal(users, File.ReadAllText(Path.Combine(usr, "users.xml")))
         Assert.False(File.Exists(Path.Combine(usr, "users_tmp.xml")))
-        Assert.Equal({key, key}, Keys())
+        Assert.Equal(If(key Is Nothing, New String() {}, {key, key}), Keys())
         For i = 1 To 50
             If File.Exists(mark) Then Exit For
             Thread.Sleep(100)
@@ -103,17 +106,27 @@ Public Class JobsTests
         AssertEnded(p, Served, hash.Replace("-", "").ToLowerInvariant())
     End Sub
 
-    <Fact>
-    Sub KeepsThePreviousListWhenTheDownloadFails()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Sub KeepsThePreviousListWhenTheDownloadFails(interrupted As Boolean)
+        ' An interrupted run leaves its backup beside a partial list.
+        If interrupted Then
+            File.Move(Path.Combine(usr, "users.xml"), Path.Combine(usr, "users_tmp.xml"))
+            File.WriteAllText(Path.Combine(usr, "users.xml"), "<users>")
+        End If
         AssertEnded(Start(Serve(200, 500)), Older, "old")
     End Sub
 
-    <Fact>
-    Sub WarnsWhenThereIsNoConnection()
+    ' With no settings row there is no address to reach either.
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Sub WarnsWhenThereIsNoConnection(noSettings As Boolean)
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         listener.Stop()
-        Dim p = Start("http://127.0.0.1:" & CType(listener.LocalEndpoint, IPEndPoint).Port & "/users.xml")
+        Dim p = Start(If(noSettings, Nothing, "http://127.0.0.1:" & CType(listener.LocalEndpoint, IPEndPoint).Port & "/users.xml"))
         Dim xdotool = Process.Start("xdotool", "search --sync --name prendariousuarios")
         Assert.True(xdotool.WaitForExit(60000), "no message box")
         Thread.Sleep(500)
@@ -122,6 +135,6 @@ Public Class JobsTests
             Process.Start("xdotool", "search --name prendariousuarios windowfocus --sync %1 key Return").WaitForExit(5000)
             If p.WaitForExit(1000) Then Exit For
         Next
-        AssertEnded(p, Older, "old")
+        AssertEnded(p, Older, If(noSettings, Nothing, "old"))
     End Sub
 End Class

@@ -55,8 +55,7 @@ Module Module1
 
 
 
-        Dim prend As String = String.Empty
-        prend = GetSetting("Prendario", "keys", "prend", "")
+        Dim prend As String = GetSetting("Prendario", "keys", "prend", "")
         ' The main application starts whether or not the download succeeded.
         Process.Start(prend)
     End Sub
@@ -75,7 +74,6 @@ Module Module1
             webRequest = Nothing
             Return True
         Catch ex As Exception
-            Dim webResponse As WebResponse = Nothing
             webRequest = Nothing
             Return False
         End Try
